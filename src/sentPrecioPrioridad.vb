@@ -28,10 +28,10 @@ Public Class sentPrecioPrioridad
 
         Try
             sql = ""
-            ' Opens a slot at orden by moving rows in [orden, ordenanterior) up one, e.g. orden 2
-            ' and ordenanterior 5 turn orders 2,3,4 into 3,4,5. If ordenanterior is not above
-            ' orden, nothing moves. This runs before the insert so the new row is not shifted.
-            sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN+1 WHERE ORDEN >= " & orden & " and ORDEN < " & ordenanterior & " "
+            ' Opens a slot at orden by moving the company's rows in [orden, ordenanterior) up one,
+            ' e.g. orden 2 and ordenanterior 5 turn orders 2,3,4 into 3,4,5. If ordenanterior is not
+            ' above orden, nothing moves. This runs before the insert so the new row is not shifted.
+            sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN+1 WHERE ORDEN >= " & orden & " and ORDEN < " & ordenanterior & " and CODEMPRESA = @CODEMPRESA "
 
             ' The new key is the highest CODPRIORIDAD in the whole table plus one, or 1 when the
             ' table is empty. It is read in the same batch and transaction as the insert.
@@ -45,6 +45,7 @@ Public Class sentPrecioPrioridad
             ' Nothing is replaced with an empty string so both parameters always carry a value.
             cmd.Parameters.AddWithValue("@NUMPRIORIDAD", If(codigo, ""))
             cmd.Parameters.AddWithValue("@DESPRIORIDAD", If(descripcion, ""))
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             cmd.ExecuteNonQuery()
             ' Parameters are cleared before the audit reuses this command, which is still bound to
             ' the open transaction. The commit comes only after the audit returns, so an exception
@@ -82,14 +83,14 @@ Public Class sentPrecioPrioridad
 
         Try
             sql = ""
-            ' Moving down, e.g. from 2 to 5, turns orders 3,4,5 into 2,3,4. Moving up, from 5 to
-            ' 2, turns 2,3,4 into 3,4,5. The edited row sits at ordenanterior, so it falls outside
-            ' both ranges. Equal orders shift nothing.
+            ' Within the company, moving down, e.g. from 2 to 5, turns orders 3,4,5 into 2,3,4.
+            ' Moving up, from 5 to 2, turns 2,3,4 into 3,4,5. The edited row sits at ordenanterior,
+            ' so it falls outside both ranges. Equal orders shift nothing.
             If ordenanterior <> orden Then
                 If ordenanterior < orden Then
-                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN - 1 WHERE ORDEN > " & ordenanterior & " and ORDEN <= " & orden & " "
+                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN - 1 WHERE ORDEN > " & ordenanterior & " and ORDEN <= " & orden & " and CODEMPRESA = @CODEMPRESA "
                 Else
-                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN + 1 WHERE ORDEN >= " & orden & " and ORDEN < " & ordenanterior & " "
+                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN + 1 WHERE ORDEN >= " & orden & " and ORDEN < " & ordenanterior & " and CODEMPRESA = @CODEMPRESA "
                 End If
             End If
 
@@ -100,6 +101,7 @@ Public Class sentPrecioPrioridad
             cmd.CommandText = sql
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@DESPRIORIDAD", If(descripcion, ""))
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
             auditoria.InsertarTabla("Prioridad de Precio", numcodigo, descripcion, 0, 1, 0, codUsuario, codEmpresa, cmd)

@@ -36,9 +36,10 @@ Public Class PruebasPrecioPrioridad
     <Fact>
     Public Sub InsertarAbreUnLugarYAudita()
         Agregar(4)
+        Assert.True(prioridades.Insertar("X", "Otra empresa", 3, 3, 9, 2))
         Assert.True(prioridades.Insertar("N5", "Nueva", 2, 5, 8, 1))
-        Assert.Equal("1;3;4;5;2", Texto(ORDENES))
-        Assert.Equal("N5 Nueva 8 1", Texto("SELECT NUMPRIORIDAD, DESPRIORIDAD, CODUSUARIO, CODEMPRESA FROM PRECIOPRIORIDAD WHERE CODPRIORIDAD = 5"))
+        Assert.Equal("1;3;4;5;3;2", Texto(ORDENES))
+        Assert.Equal("N5 Nueva 8 1", Texto("SELECT NUMPRIORIDAD, DESPRIORIDAD, CODUSUARIO, CODEMPRESA FROM PRECIOPRIORIDAD WHERE CODPRIORIDAD = 6"))
         Assert.Equal("Prioridad de Precio N5 Nueva 1 0 0 8 1", Texto(AUDITORIA & "CODIGO = 'N5'"))
     End Sub
 
@@ -65,12 +66,13 @@ Public Class PruebasPrecioPrioridad
     <Fact>
     Public Sub ModificarBajaYSubeUnaPrioridad()
         Agregar(5)
+        Assert.True(prioridades.Insertar("X", "Otra empresa", 3, 3, 9, 2))
         Assert.True(prioridades.Modificar(2, "N2", "Cambiada", 5, 2, 8, 1))
-        Assert.Equal("1;5;2;3;4", Texto(ORDENES))
+        Assert.Equal("1;5;2;3;4;3", Texto(ORDENES))
         Assert.Equal("Cambiada 8", Texto("SELECT DESPRIORIDAD, CODUSUARIO FROM PRECIOPRIORIDAD WHERE CODPRIORIDAD = 2"))
         Assert.Equal("Prioridad de Precio N2 Cambiada 0 1 0 8 1", Texto(AUDITORIA & "MODIFICA = 1"))
         Assert.True(prioridades.Modificar(2, "N2", "Cambiada", 2, 5, 8, 1))
-        Assert.Equal("1;2;3;4;5", Texto(ORDENES))
+        Assert.Equal("1;2;3;4;5;3", Texto(ORDENES))
     End Sub
 
     <Fact>
