@@ -164,7 +164,7 @@ Public Class sentPrecioPrioridad
     Public Function DsRecorrerCodigo(ByVal codigo As Long) As DataTable
 
         ' The same DataTable instance is emptied and returned on every call, so a table returned
-        ' earlier shows the new rows too. On error it holds whatever Fill loaded, possibly none.
+        ' earlier shows the new rows too. On error the exception goes on to the caller.
         dtCodigo.Rows.Clear()
 
         ser.Abrir(sqlc)
@@ -177,6 +177,7 @@ Public Class sentPrecioPrioridad
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -199,6 +200,7 @@ Public Class sentPrecioPrioridad
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -211,8 +213,8 @@ Public Class sentPrecioPrioridad
         ser.Abrir(sqlc)
 
         sql = ""
-        ' Gives the highest ORDEN for the company, or 0 when it has none. The inner Finally closes
-        ' the connection on every path.
+        ' Gives the highest ORDEN for the company, or 0 when it has none. The outer Finally closes
+        ' the connection also when the query fails.
         sql = "SELECT ISNULL(MAX(ORDEN),0) AS maximo FROM PRECIOPRIORIDAD WHERE CODEMPRESA = " & codEmpresa & ""
         Try
             cmd.Connection = sqlc
@@ -229,7 +231,7 @@ Public Class sentPrecioPrioridad
                 ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -261,6 +263,7 @@ Public Class sentPrecioPrioridad
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -287,6 +290,7 @@ Public Class sentPrecioPrioridad
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -314,7 +318,7 @@ Public Class sentPrecioPrioridad
                 ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
