@@ -161,7 +161,7 @@ Public Class sentPrecioPrioridad
     End Function
 
 
-    Public Function DsRecorrerCodigo(ByVal codigo As Long) As DataTable
+    Public Function DsRecorrerCodigo(ByVal codEmpresa As Long) As DataTable
 
         ' The same DataTable instance is emptied and returned on every call, so a table returned
         ' earlier shows the new rows too. On error the exception goes on to the caller.
@@ -170,7 +170,7 @@ Public Class sentPrecioPrioridad
         ser.Abrir(sqlc)
 
         sql = ""
-        sql = "SELECT CODPRIORIDAD FROM PRECIOPRIORIDAD WHERE CODEMPRESA = " & codigo & ""
+        sql = "SELECT CODPRIORIDAD FROM PRECIOPRIORIDAD WHERE CODEMPRESA = " & codEmpresa & ""
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
@@ -249,14 +249,14 @@ Public Class sentPrecioPrioridad
     End Function
 
 
-    Public Function DsRecorrerCodigoNuevo(ByVal codigo As Long) As DataTable
+    Public Function DsRecorrerCodigoNuevo(ByVal codEmpresa As Long) As DataTable
 
         dtCodigo.Rows.Clear()
 
         ser.Abrir(sqlc)
 
         sql = ""
-        sql = "SELECT CODPRIORIDAD FROM PRECIOPRIORIDAD WHERE CODEMPRESA = " & codigo & ""
+        sql = "SELECT CODPRIORIDAD FROM PRECIOPRIORIDAD WHERE CODEMPRESA = " & codEmpresa & ""
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
