@@ -214,7 +214,7 @@ Public Class sentPrecioPrioridad
 
         sql = ""
         ' Gives the highest ORDEN for the company, or 0 when it has none. The outer Finally closes
-        ' the connection also when the query fails.
+        ' the connection on every path.
         sql = "SELECT ISNULL(MAX(ORDEN),0) AS maximo FROM PRECIOPRIORIDAD WHERE CODEMPRESA = " & codEmpresa & ""
         Try
             cmd.Connection = sqlc
@@ -227,8 +227,6 @@ Public Class sentPrecioPrioridad
             Catch ex As Exception
                 ' A failed read also yields 0.
                 Return 0
-            Finally
-                ser.Cerrar(sqlc)
             End Try
         Finally
             ser.Cerrar(sqlc)
@@ -314,8 +312,6 @@ Public Class sentPrecioPrioridad
                 Return dr("maximo")
             Catch ex As Exception
                 Return 0
-            Finally
-                ser.Cerrar(sqlc)
             End Try
         Finally
             ser.Cerrar(sqlc)
