@@ -176,8 +176,6 @@ Public Class sentPrecioPrioridad
             cmd.CommandText = sql
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
-        Catch ex As Exception
-            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -199,8 +197,6 @@ Public Class sentPrecioPrioridad
             cmd.CommandText = sql
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
-        Catch ex As Exception
-            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -260,8 +256,6 @@ Public Class sentPrecioPrioridad
             cmd.CommandText = sql
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
-        Catch ex As Exception
-            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -287,8 +281,6 @@ Public Class sentPrecioPrioridad
             cmd.CommandText = sql
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
-        Catch ex As Exception
-            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
